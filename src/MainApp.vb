@@ -1,0 +1,53 @@
+
+Public Class MainApp
+
+    Public Shared waveLog As Boolean = True
+    Public Shared logFilePath As String = dataDirWave & "\msi_clean\msi_clean.log"
+        Public Shared silentRun As Boolean = False
+
+
+    Overloads Shared Sub Main(ByVal args() As String)
+
+        ' Log start of program
+        LogIt(vbCrLf & "*** Logging starts ***")
+
+        ' Check for upgrade code argument on command tail
+        Dim paramNeeded As String = "No argumemnt on command line"
+        Dim paramN As Object = "End of program"
+        Dim paramS As Object = "Silent run mode selected"
+        Dim waveRunMode As String = ""
+
+        If args.Length > 0 Then
+            ' Get the upgrade code
+            Dim upgradeCode As String = args(0)
+
+            ' A failure is only logged, so the run still reaches the closing log line and message
+            ' box.
+            Try
+                MsiCleanByUpgradeCode(upgradeCode)
+            Catch exc As Exception
+                LogIt(exc.ToString)
+
+            End Try
+        Else
+            LogIt(paramNeeded)
+        End If
+
+        If args.Length > 1 Then
+            ' InStr returns a position, so any second argument containing S or s anywhere, such as
+            ' "/silent", turns on silent mode.
+            If InStr(UCase(args(1)), "S") Then
+                silentRun = True
+                waveRunMode = waveRunMode & "S"
+                LogIt(paramS)
+            End If
+
+        End If
+
+        LogIt(paramN + vbCrLf + "----------" + vbCrLf)
+
+        If silentRun = False Then MsgBox(paramN)
+
+    End Sub
+
+End Class
