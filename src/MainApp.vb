@@ -13,8 +13,8 @@ Public Class MainApp
 
         ' Check for upgrade code argument on command tail
         Dim paramNeeded As String = "No argumemnt on command line"
-        Dim paramN As Object = "End of program"
-        Dim paramS As Object = "Silent run mode selected"
+        Dim paramEnd As Object = "End of program"
+        Dim paramSilent As Object = "Silent run mode selected"
         Dim waveRunMode As String = ""
 
         If args.Length > 0 Then
@@ -39,14 +39,14 @@ Public Class MainApp
             If InStr(UCase(args(1)), "S") Then
                 silentRun = True
                 waveRunMode = waveRunMode & "S"
-                LogIt(paramS)
+                LogIt(paramSilent)
             End If
 
         End If
 
-        LogIt(paramN + vbCrLf + "----------" + vbCrLf)
+        LogIt(paramEnd + vbCrLf + "----------" + vbCrLf)
 
-        If silentRun = False Then MsgBox(paramN)
+        If silentRun = False Then MsgBox(paramEnd)
 
     End Sub
 
