@@ -13,8 +13,8 @@ Public Class MainApp
 
         ' Check for upgrade code argument on command tail
         Dim paramNeeded As String = "No argumemnt on command line"
-        Dim paramEnd As Object = "End of program"
-        Dim paramSilent As Object = "Silent run mode selected"
+        Dim paramEnd As String = "End of program"
+        Dim paramSilent As String = "Silent run mode selected"
         Dim waveRunMode As String = ""
 
         If args.Length > 0 Then
