@@ -15,7 +15,6 @@ Public Class MainApp
         Dim paramNeeded As String = "No argumemnt on command line"
         Dim paramEnd As String = "End of program"
         Dim paramSilent As String = "Silent run mode selected"
-        Dim waveRunMode As String = ""
 
         If args.Length > 0 Then
             ' Get the upgrade code
@@ -38,7 +37,6 @@ Public Class MainApp
             ' "/silent", turns on silent mode.
             If InStr(UCase(args(1)), "S") Then
                 silentRun = True
-                waveRunMode = waveRunMode & "S"
                 LogIt(paramSilent)
             End If
 
